@@ -143,7 +143,12 @@ Public Class XDIconXT
         Dim wresp As HttpWebResponse
         Try
             req = HttpWebRequest.Create(f)
-            req.AddRange(-(trysize + 22))
+            req.Method = "HEAD"
+            wresp = req.GetResponse()
+            totalsize = wresp.ContentLength
+            wresp.Close()
+            req = HttpWebRequest.Create(f)
+            req.AddRange(totalsize - (trysize + 22), totalsize - 1)
             wresp = req.GetResponse()
         Catch e As Exception
             MsgBox(e.Message, MsgBoxStyle.Exclamation)
@@ -151,6 +156,7 @@ Public Class XDIconXT
         End Try
         ReDim ba(CInt(wresp.ContentLength))
         readbytes = readall(ba, 0, CInt(Int(wresp.ContentLength)), wresp.GetResponseStream)
+        wresp.Close()
         If readbytes = 0 Then Return False   'its a small file exit
 
         totalsize = readbytes - 22
@@ -237,7 +243,6 @@ Public Class XDIconXT
 
                         Dim matchresult = getendofrec(ba, pos)
                         pos = matchresult
-                        If matchresult = 0 Then Exit While   'if no endofrec indicator found then exit while loop.
                         'if we have a match then
 
                         'get the local data and crc here and store for processing
@@ -266,6 +271,7 @@ Public Class XDIconXT
                                 Dim sr As Stream = wresp.GetResponseStream()
                                 Dim br = New BinaryReader(sr)
                                 Dim ba2() = (br.ReadBytes(wresp.ContentLength))
+                                wresp.Close()
                                 Dim nl = makeshort(ba2, 26)
                                 Dim el = makeshort(ba2, 28)
                                 Dim csz = 30 + nl + el
@@ -426,9 +432,9 @@ Public Class XDIconXT
 
     Private Sub Logit(msg As String)
 
-        Dim fs As New FileStream(str_logfile, FileMode.Append, FileAccess.Write)
-        Dim logout As New StreamWriter(fs)
         Try
+            Dim fs As New FileStream(str_logfile, FileMode.Append, FileAccess.Write)
+            Dim logout As New StreamWriter(fs)
             logout.Write(msg & vbCrLf)
             logout.Close()
             fs.Close()
