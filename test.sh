@@ -7,7 +7,9 @@ if ! command -v mono >/dev/null || ! command -v nginx >/dev/null || [ ! -d /usr/
   apt-get update && DEBIAN_FRONTEND=noninteractive apt-get install -y mono-devel libmono-system-windows-forms4.0-cil nginx-light || exit 1
 fi
 prefix=$(mktemp -d)
-ln -s "$PWD/tests/data" "$prefix/data"
+mkdir "$prefix/data" && ln -s "$PWD"/tests/data/* "$prefix/data/"
+# past2GiB.zip: archive.zip after 2 GiB of sparse zeros, for entries that lie past 2 GiB
+truncate -s 2G "$prefix/data/past2GiB.zip" && cat tests/data/archive.zip >> "$prefix/data/past2GiB.zip" || exit 1
 nginx -p "$prefix" -e error.log -c "$PWD/tests/nginx.conf" || exit 1
 trap 'nginx -p "$prefix" -e error.log -c "$PWD/tests/nginx.conf" -s stop; rm -rf "$prefix"' EXIT
 export MONO_IOMAP=all XDICONXT_WEB=http://127.0.0.1:8089/

@@ -72,6 +72,7 @@ Public Class XDIconXT
         End If
 
         If rt IsNot Nothing AndAlso rt.Count > 0 Then result = getrecords(rt)
+        If fs IsNot Nothing Then fs.Close()
 
         Logit("Load function Success: " & result)
         Return result.ToString
@@ -104,6 +105,7 @@ Public Class XDIconXT
 
             'if the stream file is open
             If rt IsNot Nothing AndAlso rt.Length > 0 Then filelist = getrecordsasList(rt) 'get the list of files from the stream file.
+            If fs IsNot Nothing Then fs.Close()
 
             'return listing of files as is.
             Dim k As Integer = 1
@@ -123,10 +125,11 @@ Public Class XDIconXT
         Dim rc As Byte()
         If LCase(sourcefile.ToString).StartsWith("http") Then
             mode = "WEB"
-            rc = getwebstream(sourcefile)
+            rc = TryCast(getwebstream(sourcefile), Byte())
         Else
             mode = "UNC"
-            rc = GetFileStream(sourcefile)
+            rc = TryCast(GetFileStream(sourcefile), Byte())
+            If fs IsNot Nothing Then fs.Close()
         End If
         Return srcfilesize
 
@@ -168,7 +171,7 @@ Public Class XDIconXT
             req = HttpWebRequest.Create(f)
             req.AddRange(CentralOffset, CentralOffset + CentralSize)
             wresp = req.GetResponse()
-            If wresp.ContentLength = 0 Then Return False
+            If wresp.ContentLength = 0 Then wresp.Close() : Return False
             Dim sr As Stream = wresp.GetResponseStream()
             br = New BinaryReader(sr)
             ba = (br.ReadBytes(CInt(wresp.ContentLength)))
@@ -715,7 +718,7 @@ Public Class XDIconXT
                 Dim ba1460() As Byte
                 If compsize > 1460 Then
                     Do While totlen <> 0
-                        ba1460 = fetch1460(sourcefile, CInt(rstart), CInt(rend))
+                        ba1460 = fetch1460(sourcefile, rstart, rend)
                         ms.Write(ba1460, 0, readcounter)          'write readcounter number of bytes into the memory stream
                         totlen = totlen - readcounter            'subtract remaining bytes written to memory stream
                         rstart = rstart + readcounter            'increment the file pointer. (offset+header+ start of bytes written so far)
@@ -729,7 +732,7 @@ Public Class XDIconXT
 
                     Loop
                 Else
-                    ba1460 = fetch1460(sourcefile, CInt(foffset + csz), CInt(foffset + csz + compsize))
+                    ba1460 = fetch1460(sourcefile, foffset + csz, foffset + csz + compsize)
                     ms = New MemoryStream(ba1460)
                 End If
 
@@ -774,7 +777,7 @@ Public Class XDIconXT
 
     End Function
 
-    Private Function fetch1460(srcfile As String, offsetstart As Integer, offsetend As Integer) As Byte()
+    Private Function fetch1460(srcfile As String, offsetstart As Long, offsetend As Long) As Byte()
         Dim ba() As Byte
         Dim breq As HttpWebRequest
         Dim wresp As HttpWebResponse

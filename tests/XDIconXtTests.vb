@@ -1,16 +1,17 @@
-' Each job of XDIconXT on data/archive.zip, from its local path and over http from nginx
-' (test.sh starts it and sets XDICONXT_WEB to its base URL). Extracted entries are compared with data/files.
+' Each job of XDIconXT on data/archive.zip, from its local path and over http from nginx (test.sh starts it,
+' sets XDICONXT_WEB to its base URL and serves past2GiB.zip, the archive past 2 GiB). Extracted entries are
+' compared with data/files.
 Public Class XDIconXtTests
     Implements IDisposable
 
     Private ReadOnly data As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "data")
     Private ReadOnly folder As String = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), Path.GetRandomFileName())).FullName
 
-    Private Function Source(web As Boolean) As String
-        If Not web Then Return Path.Combine(data, "archive.zip")
+    Private Function Source(web As Boolean, Optional name As String = "archive.zip") As String
+        If Not web Then Return Path.Combine(data, name)
         Dim url = Environment.GetEnvironmentVariable("XDICONXT_WEB")
         Assert.False(String.IsNullOrEmpty(url), "XDICONXT_WEB names the web host's base URL")
-        Return url & "archive.zip"
+        Return url & name
     End Function
 
     Private Sub AssertExtracted(result As String, entry As String)
@@ -29,6 +30,7 @@ Public Class XDIconXtTests
     <Theory, InlineData(False), InlineData(True)>
     Public Sub GivesTheSourceSize(web As Boolean)
         Assert.Equal(2530, New XDIconXT().getsrcfilesize(Source(web)))
+        Assert.Equal(0, New XDIconXT().getsrcfilesize(Source(web, "files/alpha.txt")))
     End Sub
 
     <Theory, InlineData(False), InlineData(True)>
@@ -43,9 +45,9 @@ Public Class XDIconXtTests
         AssertExtracted(New XDIconXT().xtractfileoffset(Source(web), "alpha.txt", 0, 83, folder), "alpha.txt")
     End Sub
 
-    <Theory, InlineData(False), InlineData(True)>
-    Public Sub ExtractsIn1460ByteChunks(web As Boolean)
-        AssertExtracted(New XDIconXT().GetFile1460(Source(web), "beta.csv", 122, 2030, folder), "docs/beta.csv")
+    <Theory, InlineData(False, "archive.zip", 0L), InlineData(True, "archive.zip", 0L), InlineData(True, "past2GiB.zip", 2147483648L)>
+    Public Sub ExtractsIn1460ByteChunks(web As Boolean, name As String, shift As Long)
+        AssertExtracted(New XDIconXT().GetFile1460(Source(web, name), "beta.csv", shift + 122, 2030, folder), "docs/beta.csv")
     End Sub
 
     <Fact>
