@@ -4,9 +4,7 @@ Imports System.IO.Compression
 
 
 Public Class XDIconXT
-    'para00
     Dim fs As FileStream
-    'para1
     Dim CentralOffset As Integer
     Dim CentralSize As Integer
     Dim TotalEntries As Integer
