@@ -106,7 +106,6 @@ Public Class XDIconXT
             If fs IsNot Nothing Then fs.Close()
 
             'return listing of files as is.
-            Dim k As Integer = 1
             Return filelist
         Else
             Return filelist
@@ -160,12 +159,10 @@ Public Class XDIconXT
         wresp.Close()
         If readbytes = 0 Then Return False   'its a small file exit
 
-        totalsize = readbytes - 22
         offset = FindCentralDir(ba, 0)
 
         If offset Then ' got central directory, set up pointers etc.
             Dim br As BinaryReader
-            Dim csso = CentralOffset
             req = HttpWebRequest.Create(f)
             req.AddRange(CentralOffset, CentralOffset + CentralSize)
             wresp = req.GetResponse()
@@ -191,7 +188,6 @@ Public Class XDIconXT
 
         Dim fileinfo As New FileInfo(f)
         Dim filesize As Long = fileinfo.Length
-        Dim seeklen As Long = filesize - 279
         fs = New FileStream(f, FileMode.Open, FileAccess.Read)
         fs.Position = filesize - 279
         Dim br = New BinaryReader(fs)
@@ -332,11 +328,8 @@ Public Class XDIconXT
     Private Function GetSubByteArray(ByRef ByteArray() As Byte, ByRef StartIndex As Int32, ByRef EndIndex As Int32) As Byte()
 
         Dim outByteArray(EndIndex - StartIndex) As Byte
-        Dim sSubLen As Integer = (EndIndex - StartIndex)
-        Dim outAscii As Byte
 
         For i As Integer = StartIndex To EndIndex
-            outAscii = ByteArray(i)
             outByteArray(i - StartIndex) = ByteArray(i)
         Next i
         Return outByteArray
@@ -349,7 +342,6 @@ Public Class XDIconXT
         Dim x As Integer
 
         x = BitConverter.ToInt32(bb, pos)
-        x = BitConverter.ToInt32(bb, pos)
         Return x
     End Function
 
@@ -358,14 +350,12 @@ Public Class XDIconXT
         Dim x As Short
 
         x = BitConverter.ToInt16(bb, pos)
-        x = BitConverter.ToInt16(bb, pos)
         Return x
     End Function
 
     Private Function makeint64(bb As Byte(), pos As Integer) As Int64
         Dim x As Int64
         Try
-            x = BitConverter.ToInt64(bb, pos)
             x = BitConverter.ToInt64(bb, pos)
         Catch ex As Exception
             Return 0
@@ -374,7 +364,6 @@ Public Class XDIconXT
     End Function
     Private Function getendofrec(bb() As Byte, pos As Integer) As Integer
         Dim endoffset As Integer = 0
-        Dim limit As Integer = 0
         For i = pos To bb.Length - 47
             If (bb(i) = &H50) Then
                 If (bb(i + 1) = &H4B And bb(i + 2) = &H1 And bb(i + 3) = &H2) Then
@@ -545,8 +534,6 @@ Public Class XDIconXT
         result = "False"
 
         'for shortcut note - this initial version is a monolithic function
-        'Variables for local use. 
-        Dim counter = 0
 
         'if sourcefile was provided
         If (sourcefile.ToString.Length = 0) Then Return result     'If source file is not filled then exit
@@ -646,8 +633,6 @@ Public Class XDIconXT
         result = "False"
 
         'for shortcut note - this initial version is a monolithic function
-        'Variables for local use. 
-        Dim counter = 0
 
         'if sourcefile was provided
         If (sourcefile.ToString.Length = 0) Then Return result     'If source file is not filled then exit
