@@ -48,9 +48,9 @@ Public Class XDIconXT
         Logit(extrfolder & vbCrLf)
 
         'check that critical inputs are filled
-        If (sourcefile.ToString.Length = 0) Then Return result
-        If (searchfile.ToString.Length = 0) Then Return result
-        If (extrfolder.ToString.Length = 0) Then Return result
+        If (sourcefile.Length = 0) Then Return result
+        If (searchfile.Length = 0) Then Return result
+        If (extrfolder.Length = 0) Then Return result
 
         'if there is no extract folder then return failure
         If Not My.Computer.FileSystem.DirectoryExists(extrfolder) Then
@@ -59,7 +59,7 @@ Public Class XDIconXT
         End If
 
         'set the mode based on the source file type for downstream use.
-        If LCase(sourcefile.ToString).StartsWith("http") Then
+        If LCase(sourcefile).StartsWith("http") Then
             mode = "WEB"
             Logit("Filesource= " & mode & " URL: " & sourcefile)
             rt = TryCast(getwebstream(sourcefile), Byte())
@@ -73,14 +73,14 @@ Public Class XDIconXT
         If fs IsNot Nothing Then fs.Close()
 
         Logit("Load function Success: " & result)
-        Return result.ToString
+        Return result
     End Function
 
     Public Function getfilelist(srcfile As String) As List(Of List(Of String))
         'this function gets a listing of all the files in the xdsread file zip table of contents in a simple list of lists for processing outside.
 
         'Sets the source file parameter for local use.
-        sourcefile = srcfile.ToString
+        sourcefile = srcfile
 
         'create the file listing array
         Dim filelist As List(Of List(Of String))
@@ -90,10 +90,10 @@ Public Class XDIconXT
         result = "False"
 
         'if sourcefile was provided
-        If Not (sourcefile.ToString.Length = 0) Then
+        If Not (sourcefile.Length = 0) Then
 
             'call the appropriate function to open the file and store it in a memory stream.
-            If LCase(sourcefile.ToString).StartsWith("http") Then
+            If LCase(sourcefile).StartsWith("http") Then
                 mode = "WEB"
                 rt = TryCast(getwebstream(sourcefile), Byte())
             Else
@@ -115,12 +115,12 @@ Public Class XDIconXT
 
     Public Function getsrcfilesize(srcfile As String) As Integer
 
-        sourcefile = srcfile.ToString
+        sourcefile = srcfile
 
-        If (sourcefile.ToString.Length = 0) Then Return -1
+        If (sourcefile.Length = 0) Then Return -1
 
         Dim rc As Byte()
-        If LCase(sourcefile.ToString).StartsWith("http") Then
+        If LCase(sourcefile).StartsWith("http") Then
             mode = "WEB"
             rc = TryCast(getwebstream(sourcefile), Byte())
         Else
@@ -155,7 +155,7 @@ Public Class XDIconXT
             Return False
         End Try
         ReDim ba(CInt(wresp.ContentLength))
-        readbytes = readall(ba, 0, CInt(Int(wresp.ContentLength)), wresp.GetResponseStream)
+        readbytes = readall(ba, 0, CInt(wresp.ContentLength), wresp.GetResponseStream)
         wresp.Close()
         If readbytes = 0 Then Return False   'its a small file exit
 
@@ -536,9 +536,9 @@ Public Class XDIconXT
         'for shortcut note - this initial version is a monolithic function
 
         'if sourcefile was provided
-        If (sourcefile.ToString.Length = 0) Then Return result     'If source file is not filled then exit
-        If (searchfile.ToString.Length = 0) Then Return result         'if the file to be extracted is not filled then exit.
-        If (extrfolder.ToString.Length = 0) Then Return result         'if the extraction folder is not filled then exit.
+        If (sourcefile.Length = 0) Then Return result     'If source file is not filled then exit
+        If (searchfile.Length = 0) Then Return result         'if the file to be extracted is not filled then exit.
+        If (extrfolder.Length = 0) Then Return result         'if the extraction folder is not filled then exit.
 
         'check if extract folder is accessible
         If Not My.Computer.FileSystem.DirectoryExists(extrfolder) Then
@@ -547,7 +547,7 @@ Public Class XDIconXT
         End If
 
         'set mode
-        If LCase(sourcefile.ToString).StartsWith("http") Then
+        If LCase(sourcefile).StartsWith("http") Then
             mode = "WEB"
         Else
             mode = "UNC"
@@ -635,9 +635,9 @@ Public Class XDIconXT
         'for shortcut note - this initial version is a monolithic function
 
         'if sourcefile was provided
-        If (sourcefile.ToString.Length = 0) Then Return result     'If source file is not filled then exit
-        If (searchfile.ToString.Length = 0) Then Return result         'if the file to be extracted is not filled then exit.
-        If (extrfolder.ToString.Length = 0) Then Return result         'if the extraction folder is not filled then exit.
+        If (sourcefile.Length = 0) Then Return result     'If source file is not filled then exit
+        If (searchfile.Length = 0) Then Return result         'if the file to be extracted is not filled then exit.
+        If (extrfolder.Length = 0) Then Return result         'if the extraction folder is not filled then exit.
 
         'check if extract folder is accessible
         If Not My.Computer.FileSystem.DirectoryExists(extrfolder) Then
@@ -646,7 +646,7 @@ Public Class XDIconXT
         End If
 
         'set mode
-        If LCase(sourcefile.ToString).StartsWith("http") Then
+        If LCase(sourcefile).StartsWith("http") Then
             mode = "WEB"
         Else
             mode = "UNC"
