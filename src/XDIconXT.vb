@@ -211,9 +211,9 @@ Public Class XDIconXT
         While matchnames < TotalEntries
             If ba(pos) = &H50 Then
                 If ba(pos + 1) = &H4B And ba(pos + 2) = &H1 And ba(pos + 3) = &H2 Then ' yes have central dir entry
-                    Dim p2size As Short = makeshort(ba, pos + 28)
-                    Dim p3size As Short = makeshort(ba, pos + 30)
-                    Dim p4size As Short = makeshort(ba, pos + 32)
+                    Dim namesize As Short = makeshort(ba, pos + 28)
+                    Dim extrasize As Short = makeshort(ba, pos + 30)
+                    Dim commentsize As Short = makeshort(ba, pos + 32)
 
                     Dim mstype As Short = makeshort(ba, pos + 10)
                     Dim msdostime As Integer = makeint(ba, pos + 12)
@@ -221,20 +221,20 @@ Public Class XDIconXT
                     Dim comprsize As Integer = makeint(ba, pos + 20)
                     Dim uncomsize As Integer = makeint(ba, pos + 24)
 
-                    'diskno begins here
-                    Dim fn = ByteArrayToInteger(ba, (pos + 46), (pos + 46 + p2size - 1))
+                    'filename begins here
+                    Dim fn = ByteArrayToString(ba, (pos + 46), (pos + 46 + namesize - 1))
                     Dim fnstripped = Mid(fn, InStrRev(fn, "/") + 1) ' get filename unstripped of directories
 
                     matchnames = matchnames + 1
                     pos = pos + 46        ' skip to next entry
 
                     If LCase(fnstripped) = LCase(searchfile) Then
-                        'capture the disknumber and convert offset to int64 long
-                        Dim diskno = ByteArrayToIntegerInt64(ba, pos + p2size, pos + p2size + 7)
-                        Dim diskno1 = CLng((diskno / 2 ^ 32))
-                        Dim compsize = ByteArrayToIntegerInt64(ba, pos + p2size + 8, pos + p2size + 15)
+                        'capture the Zip64 sizes and offset as int64 long
+                        Dim uncompsize = ByteArrayToInt64(ba, pos + namesize, pos + namesize + 7)
+                        Dim uncompsize1 = CLng((uncompsize / 2 ^ 32))
+                        Dim compsize = ByteArrayToInt64(ba, pos + namesize + 8, pos + namesize + 15)
                         Dim compsize1 = CLng((compsize / 2 ^ 32))
-                        Dim offset2 = ByteArrayToIntegerInt64(ba, pos + p2size + 16, pos + p2size + 23)
+                        Dim offset2 = ByteArrayToInt64(ba, pos + namesize + 16, pos + namesize + 23)
                         Dim offset1 = CLng((offset2 / 2 ^ 32))
                         'disknumber 4 bytes start poisition 30,size 4
 
@@ -377,7 +377,7 @@ Public Class XDIconXT
     End Function
     'distilled from the ByteArrayToAscii function here: https://msdn.microsoft.com/en-us/library/ms131061.aspx
 
-    Private Function ByteArrayToInteger(ByRef ByteArray() As Byte, ByRef StartIndex As Int32, ByRef EndIndex As Int32) As String
+    Private Function ByteArrayToString(ByRef ByteArray() As Byte, ByRef StartIndex As Int32, ByRef EndIndex As Int32) As String
         Dim result As String
         Dim outByteArray(EndIndex - StartIndex) As Byte
 
@@ -390,7 +390,7 @@ Public Class XDIconXT
 
     End Function
 
-    Private Function ByteArrayToIntegerInt64(ByRef ByteArray() As Byte, ByRef StartIndex As Int32, ByRef EndIndex As Int32) As Int64
+    Private Function ByteArrayToInt64(ByRef ByteArray() As Byte, ByRef StartIndex As Int32, ByRef EndIndex As Int32) As Int64
         Dim result As Int64
         Dim outByteArray(EndIndex - StartIndex) As Byte
         For i As Integer = StartIndex To EndIndex
@@ -433,10 +433,10 @@ Public Class XDIconXT
 
     End Sub
 
-    Private Function readall(bb As Byte(), p As Integer, sst As Integer, s As Stream)
+    Private Function readall(bb As Byte(), p As Integer, count As Integer, s As Stream)
         Dim tot As Integer = 0
-        Do While (tot < sst)
-            Dim rd = s.Read(bb, p, sst - tot)
+        Do While (tot < count)
+            Dim rd = s.Read(bb, p, count - tot)
             If rd <= 0 Then
                 Return tot ' end reached
             End If
@@ -465,31 +465,31 @@ Public Class XDIconXT
                     Dim comprsize As Integer = makeint(ba, pos + 20)
                     Dim uncomsize As Integer = makeint(ba, pos + 24)
 
-                    Dim p2size As Short = makeshort(ba, pos + 28)
-                    Dim p3size As Short = makeshort(ba, pos + 30)
-                    Dim p4size As Short = makeshort(ba, pos + 32)
+                    Dim namesize As Short = makeshort(ba, pos + 28)
+                    Dim extrasize As Short = makeshort(ba, pos + 30)
+                    Dim commentsize As Short = makeshort(ba, pos + 32)
 
                     pos = pos + 46        ' skip to next entry
 
-                    'diskno begins here
+                    'filename begins here
                     'get the filename
-                    Dim fn = ByteArrayToInteger(ba, pos, (pos + p2size - 1))
+                    Dim fn = ByteArrayToString(ba, pos, (pos + namesize - 1))
 
                     Dim fnstripped = Mid(fn, InStrRev(fn, "/") + 1) ' get filename stripped of directories
 
                     'get the offset
-                    Dim diskno = ByteArrayToIntegerInt64(ba, pos + p2size, pos + p2size + 7)
-                    Dim diskno1 = CLng((diskno / 2 ^ 32))
-                    Dim compsize = ByteArrayToIntegerInt64(ba, pos + p2size + 8, pos + p2size + 15)
+                    Dim uncompsize = ByteArrayToInt64(ba, pos + namesize, pos + namesize + 7)
+                    Dim uncompsize1 = CLng((uncompsize / 2 ^ 32))
+                    Dim compsize = ByteArrayToInt64(ba, pos + namesize + 8, pos + namesize + 15)
                     Dim compsize1 = CLng((compsize / 2 ^ 32))
-                    Dim offset2 = ByteArrayToIntegerInt64(ba, pos + p2size + 16, pos + p2size + 23)
+                    Dim offset2 = ByteArrayToInt64(ba, pos + namesize + 16, pos + namesize + 23)
                     Dim offset1 = CLng((offset2 / 2 ^ 32))
                     'diskno = 4 bytes start poisition 30,size 4
 
                     'At this point we have the filename and the offset within the zip for the local header and file data.
                     getrecordsasList.Item((matchnames)).Add(fnstripped) 'add the filename
                     getrecordsasList.Item((matchnames)).Add(fn)  'add the filename
-                    getrecordsasList.Item((matchnames)).Add(CStr(diskno1)) 'add the filename disk no.
+                    getrecordsasList.Item((matchnames)).Add(CStr(uncompsize1)) 'add the uncompressed size
                     getrecordsasList.Item((matchnames)).Add(CStr(compsize1))     'add compressed size 
                     getrecordsasList.Item((matchnames)).Add(CStr(crc32))    'add the crc32
                     getrecordsasList.Item((matchnames)).Add(CStr(offset1))      'add the offset.
